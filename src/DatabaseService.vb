@@ -16,7 +16,7 @@ Public Class DatabaseService
                 Dim sdb As New ServerDatabase
                 sdb.ID = db.ID
                 sdb.Description = db.Description
-                sdb.DatabaseName = db.Description
+                sdb.DatabaseName = db.DatabaseName
                 sdb.DatabasePath = db.DatabasePath
                 l.Add(sdb)
             Next

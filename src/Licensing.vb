@@ -11,7 +11,7 @@ Public Class Licensing
     End Sub
 
     Function BuyNow(req As BuyNow_Request) As GenericResponse
-        ServiceStack.Text.JsConfig.DateHandler = ServiceStack.Text.JsonDateHandler.ISO8601
+        ServiceStack.Text.JsConfig.DateHandler = ServiceStack.Text.DateHandler.ISO8601
 
         req.requestcode = License.RequestCode
 
@@ -36,7 +36,7 @@ Public Class Licensing
 
     Function ActivateRetailVersion(req As LicenseRetailRegisterService_Request) As GenericResponse
 
-        ServiceStack.Text.JsConfig.DateHandler = ServiceStack.Text.JsonDateHandler.ISO8601
+        ServiceStack.Text.JsConfig.DateHandler = ServiceStack.Text.DateHandler.ISO8601
 
         req.serverid = License.RequestCode
 
@@ -83,7 +83,7 @@ Public Class Licensing
         Return New GenericResponse(True, "Successfully Activated")
     End Function
     Function RenewLicenseViaInternet() As GenericResponse
-        ServiceStack.Text.JsConfig.DateHandler = ServiceStack.Text.JsonDateHandler.ISO8601
+        ServiceStack.Text.JsConfig.DateHandler = ServiceStack.Text.DateHandler.ISO8601
 
         Dim d As New Dictionary(Of String, Object)
         d("provided_request_code") = License.ProvidedRequestCode

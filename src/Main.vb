@@ -15,16 +15,16 @@ Module Main
         Dim rep = LogManager.GetRepository()
         rep.Threshold = log4net.Core.Level.All
 
-        Dim ca = New ColoredConsoleAppender
+        Dim ca = New ManagedColoredConsoleAppender
         ca.Threshold = log4net.Core.Level.All
         ca.Layout = New PatternLayout("%-5level [%thread]: %message%newline%exception")
-        Dim lc = New ColoredConsoleAppender.LevelColors
+        Dim lc = New ManagedColoredConsoleAppender.LevelColors
         lc.Level = log4net.Core.Level.All
-        lc.ForeColor = ColoredConsoleAppender.Colors.Green
+        lc.ForeColor = ConsoleColor.Green
         ca.AddMapping(lc)
-        Dim lcc = New ColoredConsoleAppender.LevelColors
+        Dim lcc = New ManagedColoredConsoleAppender.LevelColors
         lcc.Level = log4net.Core.Level.Error
-        lcc.ForeColor = ColoredConsoleAppender.Colors.Red
+        lcc.ForeColor = ConsoleColor.Red
         ca.AddMapping(lcc)
         ca.ActivateOptions()
 
@@ -63,18 +63,16 @@ Module Main
 
         ServiceStack.Logging.LogManager.LogFactory = New ServiceStack.Logging.Log4Net.Log4NetFactory(False)
 
-        Dim serviceHost As Host = HostFactory.New(Sub(x As HostConfigurator)
+        Dim serviceHost As Host = HostFactory.[New](Sub(x As HostConfigurator)
                                                       x.RunAsLocalSystem()
                                                       x.SetDescription("sibackend")
                                                       x.SetDisplayName("sibackend")
                                                       x.SetServiceName("sibackend")
                                                       x.StartAutomatically()
                                                       x.DependsOn("FirebirdServersifirebird")
-                                                      x.SetEventTimeout(TimeSpan.FromMinutes(10))
                                                       x.DependsOnEventLog()
                                                       x.Service(Of Backend)(
                                                           Sub(s As ServiceConfigurator(Of Backend))
-                                                              s.SetServiceName("sibackend")
                                                               s.ConstructUsing(Function(name As String) New Backend())
                                                               s.WhenStarted(Sub(tc) tc.StartAsync())
                                                               s.WhenStopped(Sub(tc) tc.Stop())

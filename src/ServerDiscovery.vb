@@ -4,7 +4,6 @@ Imports ServiceStack.Text
 Imports ServiceStack.Logging
 Imports ServiceStack.Logging.Log4Net
 Imports System.Net
-Imports System.Net.Sockets
 
 Public Class ServerDiscovery
     Dim _running As Boolean = True

@@ -3,7 +3,6 @@ Imports ZMQ
 Imports ServiceStack.Text
 Imports ServiceStack.Logging
 Imports ServiceStack.Logging.Log4Net
-Imports System.Net.Sockets
 
 Public Class ServerPublisher
     Dim _running As Boolean = True

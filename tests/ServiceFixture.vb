@@ -15,10 +15,14 @@ Public Class ServiceFixture
     Public Shared ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "backendtests")
     Public Shared ReadOnly Db As New ServerDatabase With {.ID = "shop1", .DatabaseName = "shop", .Description = "Shop", .DatabasePath = IO.Path.Combine(Folder, "shop.fdb")}
 
+    ' The service's own settings file, put back when the tests end.
+    Private ReadOnly _settingsFile As String = IO.Path.Combine(BackendSettings.AppPath, "backend.settings")
+    Private ReadOnly _userSettings As Byte() = If(IO.File.Exists(_settingsFile), IO.File.ReadAllBytes(_settingsFile), Nothing)
+
     Public Sub New()
         If IO.Directory.Exists(Folder) Then IO.Directory.Delete(Folder, True)
         IO.Directory.CreateDirectory(Folder)
-        IO.File.Delete(IO.Path.Combine(BackendSettings.AppPath, "backend.settings"))
+        IO.File.Delete(_settingsFile)
         Dim settings = BackendSettings.Load()
         FbConnection.CreateDatabase(AppCore.AppClass.createFirebirdConnectionStringBuilder(settings.ServerInfo, Db).ToString(), overwrite:=True)
         settings.ServerInfo.databases.Add(Db)
@@ -37,6 +41,7 @@ Public Class ServiceFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Service.Stop()
+        If _userSettings IsNot Nothing Then IO.File.WriteAllBytes(_settingsFile, _userSettings)
     End Sub
 
     ''' <summary>

@@ -1,0 +1,77 @@
+Imports ServiceStack.Text
+
+<Collection("service")>
+Public Class QueryQueueTests
+    Private ReadOnly _f As ServiceFixture
+    Private ReadOnly _ddx As directdata.DirectDataContext
+
+    Public Sub New(f As ServiceFixture)
+        _f = f
+        _ddx = New directdata.DirectDataContext(AppCore.AppClass.createFirebirdConnectionStringBuilder(f.Work.Server, ServiceFixture.Db).ToString())
+        _ddx.runSQL("DELETE FROM CORE_QUEUE")
+    End Sub
+
+    Private Function Query(Of T)(request As query_request) As T
+        Return JsonSerializer.DeserializeFromString(Of T)(ServiceFixture.Api("POST", "/query", request).Item2)
+    End Function
+
+    <Fact>
+    Public Sub QueriesAnswerRowsOrTheFailure()
+        Dim plain = Query(Of query_response)(New query_request With {.databaseID = "shop1", .sql = "SELECT COUNT(*) AS N FROM RDB$RELATIONS WHERE RDB$RELATION_NAME = 'STOCK_ITEM'"})
+        Assert.True(plain.success)
+        Assert.Equal("1", plain.result.Single()("N").ToString())
+        Dim withParameters = Query(Of query_response)(New query_request With {.databaseID = "shop1", .sql = "SELECT RDB$RELATION_NAME AS NAME FROM RDB$RELATIONS WHERE RDB$RELATION_NAME = @name",
+            .parameters = New Dictionary(Of String, Object) From {{"name", "CORE_QUEUE"}}})
+        Assert.Equal("CORE_QUEUE", withParameters.result.Single()("NAME").ToString().Trim())
+
+        _ddx.Save(New directdata.App.Core_Queue With {.queue_name = "q", .qkey = "7"}, False)
+        Dim typed = Query(Of query_response(Of directdata.App.Core_Queue))(New query_request With {.databaseID = "shop1", .response_type = GetType(directdata.App.Core_Queue)})
+        Assert.True(typed.success)
+        Assert.Equal("7", typed.result.Single().qkey)
+
+        Dim unknown = Query(Of query_response)(New query_request With {.databaseID = "nope", .sql = "SELECT 1 FROM RDB$DATABASE"})
+        Assert.False(unknown.success)
+        Assert.Equal("Unknown", unknown.errormsg)
+        Dim bad = Query(Of query_response)(New query_request With {.databaseID = "shop1", .sql = "SELEC 1"})
+        Assert.False(bad.success)
+        Assert.Contains("Token unknown", bad.errormsg)
+    End Sub
+
+    <Fact>
+    Public Sub QueuedStockUpdateSetsTheSumAndAFailingItemIsTriedFiveTimes()
+        Dim attempts As New log4net.Appender.MemoryAppender
+        log4net.Config.BasicConfigurator.Configure(attempts)
+        _ddx.runSQL("DELETE FROM STOCK_MOVEMENT")
+        _ddx.runSQL("UPDATE OR INSERT INTO STOCK_ITEM (ID, STOCK_LEVEL) VALUES (1, 0)")
+        _ddx.runSQL("INSERT INTO STOCK_MOVEMENT (ID, ITEM_ID, QUANTITY) VALUES (1, 1, 5)")
+        _ddx.runSQL("INSERT INTO STOCK_MOVEMENT (ID, ITEM_ID, QUANTITY) VALUES (2, 1, 7)")
+        For Each key In {"not a number", "1"}
+            Dim res = ServiceFixture.Api("POST", "/queue", New RequestResponseObjects.Queue With {.queue_name = "stocklevelupdate", .qkey = key, .database = ServiceFixture.Db})
+            Assert.Equal("OK", JsonSerializer.DeserializeFromString(Of GenericResponse)(res.Item2).result)
+        Next
+        Dim tries = Function() attempts.GetEvents().Count(Function(e) e.RenderedMessage.StartsWith("QW:stocklevelupdate:not a number"))
+        For i = 1 To 100
+            If tries() >= 5 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Threading.Thread.Sleep(1000)
+        Assert.Equal(5, tries())
+        Assert.Equal(12D, _ddx.getSQLvalues("SELECT STOCK_LEVEL FROM STOCK_ITEM WHERE ID = 1")(0)("STOCK_LEVEL"))
+    End Sub
+
+    <Fact>
+    Public Sub TheDatabaseBackedQueueKeepsItsItemsInTheDatabase()
+        Dim item As New directdata.App.Core_Queue With {.queue_name = "stocklevelupdate", .qkey = "1", .Database = "shop"}
+        Dim first As New DatabaseBackedQueue(_f.Work.Server, ServiceFixture.Db)
+        first.AddItem(item)
+        Dim got As directdata.App.Core_Queue = Nothing
+        Assert.True(first.GetItem(got))
+        Assert.False(first.GetItem(Nothing))
+        Dim second As New DatabaseBackedQueue(_f.Work.Server, ServiceFixture.Db)
+        Assert.True(second.GetItem(got))
+        Assert.Equal(item.ID, got.ID)
+        Assert.Equal("1", got.qkey)
+        second.ItemProcessed(got)
+        Assert.False(New DatabaseBackedQueue(_f.Work.Server, ServiceFixture.Db).GetItem(got))
+    End Sub
+End Class

@@ -58,4 +58,17 @@ Public Class StartTests
         IO.File.Delete(exe)
         Assert.Equal("""x.exe""", ServiceFixture.Api("GET", "/update/x.exe").Item2)
     End Sub
+    <Fact>
+    Public Sub DiscoveryAnnouncesTheServerInfoAgainAndAgain()
+        Dim si = ServiceFixture.ApiGet(Of ServerInfo)("/serverinfo")
+        Using discovery As New Subscriber("tcp://127.0.0.1:5555")
+            Dim frames = discovery.Until("never", 4)
+            Assert.True(frames.Count >= 4)
+            Assert.Equal("sibackend-discovery", frames(0))
+            Dim announced = TypeSerializer.DeserializeFromString(Of ServerInfo)(frames(1))
+            Assert.Equal(si.server_hostname, announced.server_hostname)
+            Assert.Equal(si.server_url_restws, announced.server_url_restws)
+            Assert.Equal(si.version, announced.version)
+        End Using
+    End Sub
 End Class

@@ -13,7 +13,7 @@ Public Class BackupTests
     End Sub
 
     Private Function ImageRows(path As String, Optional sql As String = Nothing) As Integer
-        Dim ddx As New directdata.DirectDataContext(AppCore.AppClass.createFirebirdConnectionStringBuilder(_f.Work.Server, New ServerDatabase With {.DatabasePath = path}).ToString())
+        Dim ddx = _f.Ddx(path)
         If sql IsNot Nothing Then ddx.runSQL(sql)
         Return ddx.getSQLvalues("SELECT COUNT(*) AS N FROM C_DOCUMENT_IMAGE")(0)("N")
     End Function

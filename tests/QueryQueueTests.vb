@@ -7,7 +7,7 @@ Public Class QueryQueueTests
 
     Public Sub New(f As ServiceFixture)
         _f = f
-        _ddx = New directdata.DirectDataContext(AppCore.AppClass.createFirebirdConnectionStringBuilder(f.Work.Server, ServiceFixture.Db).ToString())
+        _ddx = f.Ddx(ServiceFixture.Db.DatabasePath)
         _ddx.runSQL("DELETE FROM CORE_QUEUE")
     End Sub
 

@@ -39,6 +39,10 @@ Public Class ServiceFixture
         Next
     End Sub
 
+    Public Function Ddx(path As String) As directdata.DirectDataContext
+        Return New directdata.DirectDataContext(AppCore.AppClass.createFirebirdConnectionStringBuilder(Work.Server, New ServerDatabase With {.DatabasePath = path}).ToString())
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Service.Stop()
         If _userSettings IsNot Nothing Then IO.File.WriteAllBytes(_settingsFile, _userSettings)

@@ -83,8 +83,7 @@ Public Class SettingsTests
             Assert.Equal(200, ServiceFixture.Api("POST", "/databases", db2).Item1)
             _f.WaitForTasks()
             Assert.Equal({"shop1", "shop2"}, BackendSettings.Load().ServerInfo.databases.Select(Function(d) d.ID))
-            Dim ddx As New directdata.DirectDataContext(AppCore.AppClass.createFirebirdConnectionStringBuilder(_f.Work.Server, db2).ToString())
-            Assert.Equal(4, ddx.getSQLvalues("SELECT COUNT(*) AS N FROM RDB$RELATIONS WHERE RDB$RELATION_NAME IN ('C_DOCUMENT_IMAGE', 'CORE_QUEUE', 'STOCK_ITEM', 'STOCK_MOVEMENT')")(0)("N"))
+            Assert.Equal(4, _f.Ddx(db2.DatabasePath).getSQLvalues("SELECT COUNT(*) AS N FROM RDB$RELATIONS WHERE RDB$RELATION_NAME IN ('C_DOCUMENT_IMAGE', 'CORE_QUEUE', 'STOCK_ITEM', 'STOCK_MOVEMENT')")(0)("N"))
             Assert.Equal(200, ServiceFixture.Api("DELETE", "/databases/shop2").Item1)
             Assert.Equal({"shop1"}, BackendSettings.Load().ServerInfo.databases.Select(Function(d) d.ID))
         Finally

@@ -236,20 +236,13 @@ Namespace ServiceStack.WebHost.Endpoints
         Private Function Process(req As HttpListenerRequest) As Object
             Dim segments = req.Url.AbsolutePath.Trim("/"c).Split("/"c)
             For Each route In Routes.Paths
-                If route.Key.Length <> segments.Length Then Continue For
-                Dim values As New Dictionary(Of String, String)
-                For Each key In req.QueryString.AllKeys.Where(Function(k) k IsNot Nothing)
-                    values(key) = req.QueryString(key)
+                Dim key = route.Key
+                If key.Length <> segments.Length OrElse Enumerable.Range(0, key.Length).Any(Function(i) Not key(i).StartsWith("{") AndAlso
+                        Not String.Equals(key(i), segments(i), StringComparison.OrdinalIgnoreCase)) Then Continue For
+                Dim values = req.QueryString.AllKeys.Where(Function(k) k IsNot Nothing).ToDictionary(Function(k) k, Function(k) req.QueryString(k))
+                For i = 0 To key.Length - 1
+                    If key(i).StartsWith("{") Then values(key(i).Trim("{"c, "}"c)) = Uri.UnescapeDataString(segments(i))
                 Next
-                Dim fits = True
-                For i = 0 To segments.Length - 1
-                    If route.Key(i).StartsWith("{") Then
-                        values(route.Key(i).Trim("{"c, "}"c)) = Uri.UnescapeDataString(segments(i))
-                    ElseIf Not String.Equals(route.Key(i), segments(i), StringComparison.OrdinalIgnoreCase) Then
-                        fits = False
-                    End If
-                Next
-                If Not fits Then Continue For
 
                 Dim json = New StreamReader(req.InputStream).ReadToEnd()
                 Dim request = If(json.Trim().Length > 0, JsonSerializer.DeserializeFromString(json, route.Value), Activator.CreateInstance(route.Value))

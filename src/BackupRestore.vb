@@ -30,8 +30,8 @@ Public Class BackupRestore
 
         '' setup the csb for this database
         csb.Database = database.DatabasePath
-        csb.UserID = "SYSDBA"
-        csb.Password = "masterke"
+        csb.UserID = My.Settings.FirebirdUser
+        csb.Password = My.Settings.FirebirdPassword
         csb.DataSource = Me._settings.ServerInfo.server_firebird
         csb.Port = Me._settings.ServerInfo.server_firebird_port
         ' Without pooling, no pooled connection keeps the database file open after use.
@@ -256,9 +256,9 @@ Public Class BackupRestore
             If (Path.GetExtension(f) = ".7z" Or Path.GetExtension(f) = ".bkp") AndAlso Not f.Contains("_beforeRestore_") AndAlso Not f.Contains("_Latest") Then
 
                 Dim filename As String = Path.GetFileName(f).ToLowerInvariant.Trim
-                ' This is a prefix match on the lower-cased name, so a database whose name begins
-                ' with this one's name also matches.
-                If filename.StartsWith(dbname) Then
+                ' The name before the date and time must be this database's whole name, so a
+                ' database whose name begins with this one's name keeps its files.
+                If _databasename_from_backup_filename(filename) = dbname Then
 
                     rotatingBackupList.Add(My.Computer.FileSystem.GetFileInfo(f))
                 End If

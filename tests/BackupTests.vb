@@ -73,12 +73,17 @@ Public Class BackupTests
     <Fact>
     Public Sub RollingBackupsKeepBackups2keepPlusOne()
         _f.Work.BackendSettings.Backup.backups2keep = 1
+        ' Another database whose name begins with this one's keeps its older backup.
+        Dim other = IO.Path.Combine(_location, "shop2_20200101_000000.bkp")
+        IO.Directory.CreateDirectory(_location)
+        IO.File.WriteAllText(other, "")
         For i = 1 To 3
             Threading.Thread.Sleep(1100)
             Backup("shop1", New ServerBackupLocation With {.Path = _location, .WithImages = True}, "Rolling backup maintenance")
         Next
-        Assert.Equal(3, Files().Length)
-        Assert.Equal("shop_Latest.bkp", Files().Last())
+        Assert.Equal(4, Files().Length)
+        Assert.Contains("shop_Latest.bkp", Files())
+        Assert.True(IO.File.Exists(other))
     End Sub
 
     <Fact>

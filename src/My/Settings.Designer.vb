@@ -43,6 +43,20 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("SYSDBA")> _
+        Public ReadOnly Property FirebirdUser() As String
+            Get
+                Return CType(Me("FirebirdUser"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("masterke")> _
+        Public ReadOnly Property FirebirdPassword() As String
+            Get
+                Return CType(Me("FirebirdPassword"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 

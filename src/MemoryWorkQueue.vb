@@ -11,18 +11,21 @@ Public Class MemoryWorkQueue
 
 
     Function GetItem(ByRef itm As Queue) As Boolean
-        If _readyto_process.TryDequeue(itm) Then
-            _being_processed.Add(itm)
-            Return True
-        End If
+        SyncLock _lock
+            If _readyto_process.TryDequeue(itm) Then
+                _being_processed.Add(itm)
+                Return True
+            End If
+        End SyncLock
         Return False
     End Function
     Sub AddItem(itm As Queue)
         _readyto_process.Enqueue(itm)
     End Sub
     Sub ItemProcessed(itm As Queue)
-
-        _being_processed.Remove(itm)
+        SyncLock _lock
+            _being_processed.Remove(itm)
+        End SyncLock
     End Sub
 
     Sub ItemSuccessfullyProcessed(itm As Queue)

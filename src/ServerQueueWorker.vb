@@ -18,10 +18,12 @@ Public Class DatabaseBackedQueue
     End Sub
 
     Function GetItem(ByRef itm As directdata.App.Core_Queue) As Boolean
-        If _readyto_process.TryDequeue(itm) Then
-            _being_processed.Add(itm)
-            Return True
-        End If
+        SyncLock _being_processed
+            If _readyto_process.TryDequeue(itm) Then
+                _being_processed.Add(itm)
+                Return True
+            End If
+        End SyncLock
         Return False
     End Function
 
@@ -48,8 +50,9 @@ Public Class DatabaseBackedQueue
         myDDX.BeginSave(False, False)
         myDDX.Delete(itm)
         myDDX.EndSave(False)
-
-        _being_processed.Remove(itm)
+        SyncLock _being_processed
+            _being_processed.Remove(itm)
+        End SyncLock
     End Sub
     Private Sub ReadFromDB()
         Dim myDDX = NewDDX()
@@ -100,6 +103,7 @@ Public Class ServerQueueWorker
         _queue.AddItem(qi)
 
         If _running = False Then
+            _running = True
             RunAsync()
         End If
     End Sub
@@ -145,6 +149,7 @@ Public Class ServerQueueWorker
                                         LogExceptionSilent(ex, "bequeue-" & itm.queue_name, itm.database.DatabaseName)
                                     End Try
                                 Catch ex As Exception
+                                    itm_processed = False
                                     LogExceptionSilent(ex, "bequeue-" & itm.queue_name, itm.database.DatabaseName)
                                 Finally
                                     directdata.Main.ShutDown()

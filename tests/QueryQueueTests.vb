@@ -38,24 +38,27 @@ Public Class QueryQueueTests
     End Sub
 
     <Fact>
-    Public Sub QueuedStockUpdateSetsTheSumAndAFailingItemIsTriedFiveTimes()
+    Public Sub QueuedStockUpdateSetsTheSumAndFailingItemsAreTriedFiveTimes()
         Dim attempts As New log4net.Appender.MemoryAppender
         log4net.Config.BasicConfigurator.Configure(attempts)
         _ddx.runSQL("DELETE FROM STOCK_MOVEMENT")
         _ddx.runSQL("UPDATE OR INSERT INTO STOCK_ITEM (ID, STOCK_LEVEL) VALUES (1, 0)")
         _ddx.runSQL("INSERT INTO STOCK_MOVEMENT (ID, ITEM_ID, QUANTITY) VALUES (1, 1, 5)")
         _ddx.runSQL("INSERT INTO STOCK_MOVEMENT (ID, ITEM_ID, QUANTITY) VALUES (2, 1, 7)")
-        For Each key In {"not a number", "1"}
-            Dim res = ServiceFixture.Api("POST", "/queue", New RequestResponseObjects.Queue With {.queue_name = "stocklevelupdate", .qkey = key, .database = ServiceFixture.Db})
+        ' A database without a path fails before its data context exists.
+        Dim gone As New ServerDatabase With {.DatabaseName = "gone"}
+        For Each key In {"not a number", "1", "gone"}
+            Dim res = ServiceFixture.Api("POST", "/queue", New RequestResponseObjects.Queue With {.queue_name = "stocklevelupdate", .qkey = key, .database = If(key = "gone", gone, ServiceFixture.Db)})
             Assert.Equal("OK", JsonSerializer.DeserializeFromString(Of GenericResponse)(res.Item2).result)
         Next
-        Dim tries = Function() attempts.GetEvents().Count(Function(e) e.RenderedMessage.StartsWith("QW:stocklevelupdate:not a number"))
-        For i = 1 To 100
-            If tries() >= 5 Then Exit For
+        Dim tries = Function(key As String) attempts.GetEvents().Count(Function(e) e.RenderedMessage.StartsWith("QW:stocklevelupdate:" & key))
+        For i = 1 To 200
+            If tries("not a number") >= 5 AndAlso tries("gone") >= 5 Then Exit For
             Threading.Thread.Sleep(100)
         Next
         Threading.Thread.Sleep(1000)
-        Assert.Equal(5, tries())
+        Assert.Equal(5, tries("not a number"))
+        Assert.Equal(5, tries("gone"))
         Assert.Equal(12D, _ddx.getSQLvalues("SELECT STOCK_LEVEL FROM STOCK_ITEM WHERE ID = 1")(0)("STOCK_LEVEL"))
     End Sub
 

@@ -43,7 +43,7 @@ Public Class ServerDiscovery
                 For Each IPaddr In hostEntry.AddressList
                     'If its Address family is not Internet then ignore it
                     If IPaddr.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
-                        Dim localaddress = String.Format("epgm://{0};{1}:{2}", IPaddr.ToString(), "224.0.0.235", 55502)
+                        Dim localaddress = String.Format("epgm://{0};{1}:{2}", IPaddr.ToString(), "224.0.0.235", _port)
                         publisher.Bind(localaddress)
                     End If
                 Next
@@ -55,8 +55,10 @@ Public Class ServerDiscovery
                 End While
             End Using
         Catch ex As Exception
-            'Restart!?!
-            Start()
+            ' The failure is logged and the server restarts after a pause, unless it is stopping.
+            LogExceptionSilent(ex)
+            Threading.Thread.Sleep(1000)
+            If _running Then Start()
         End Try
 
 

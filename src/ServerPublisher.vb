@@ -51,8 +51,10 @@ Public Class ServerPublisher
                 End While
             End Using
         Catch ex As Exception
-            'Restart!?!
-            Start()
+            ' The failure is logged and the server restarts after a pause, unless it is stopping.
+            LogExceptionSilent(ex)
+            Threading.Thread.Sleep(1000)
+            If _running Then Start()
         End Try
 
     End Sub

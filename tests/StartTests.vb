@@ -70,5 +70,17 @@ Public Class StartTests
             Assert.Equal(si.server_url_restws, announced.server_url_restws)
             Assert.Equal(si.version, announced.version)
         End Using
+
+        ' A second publisher on the service's taken port, and a discovery server without its web
+        ' service, fail each time: the failures are logged and the restarts come after a pause.
+        Dim failures As New log4net.Appender.MemoryAppender
+        log4net.Config.BasicConfigurator.Configure(failures)
+        Dim publisher As New ServerPublisher(55501), discovery2 As New ServerDiscovery(55502)
+        publisher.Start()
+        discovery2.Start()
+        Threading.Thread.Sleep(2500)
+        publisher.Stop()
+        discovery2.Stop()
+        Assert.InRange(failures.GetEvents().Count(Function(e) e.Level = log4net.Core.Level.Error), 2, 8)
     End Sub
 End Class

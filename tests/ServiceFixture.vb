@@ -45,7 +45,7 @@ Public Class ServiceFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Service.Stop()
-        If _userSettings IsNot Nothing Then IO.File.WriteAllBytes(_settingsFile, _userSettings)
+        If _userSettings IsNot Nothing Then IO.File.WriteAllBytes(_settingsFile, _userSettings) Else IO.File.Delete(_settingsFile)
     End Sub
 
     ''' <summary>

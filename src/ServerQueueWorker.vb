@@ -28,9 +28,7 @@ Public Class DatabaseBackedQueue
     End Function
 
     Private Function NewDDX() As directdata.DirectDataContext
-        Dim abc As New AppCore.AppClass(_srv, _db)
-        Dim myDDX As New directdata.DirectDataContext(abc.getFirebirdConnectionStringNotPooled)
-        Return myDDX
+        Return New directdata.DirectDataContext(New AppCore.AppClass(_srv, _db).getFirebirdConnectionStringNotPooled)
     End Function
     Sub AddItem(itm As directdata.App.Core_Queue)
         Try
@@ -56,11 +54,11 @@ Public Class DatabaseBackedQueue
     End Sub
     Private Sub ReadFromDB()
         Dim myDDX = NewDDX()
-        Dim ql2 As New directdata.DirectDataQuery(Of directdata.App.Core_Queue)(myDDX)
-        ql2.Run()
+        Dim query As New directdata.DirectDataQuery(Of directdata.App.Core_Queue)(myDDX)
+        query.Run()
 
-        For Each ddcq In ql2.List
-            _readyto_process.Enqueue(ddcq)
+        For Each queued In query.List
+            _readyto_process.Enqueue(queued)
         Next
     End Sub
 
@@ -111,9 +109,8 @@ Public Class ServerQueueWorker
         Try
             Dim log = log4net.LogManager.GetLogger("root")
             _running = True
-            Dim slog = New Dictionary(Of BackendServiceClient.RequestResponseObjects.Queue, Integer)
+            Dim tries = New Dictionary(Of BackendServiceClient.RequestResponseObjects.Queue, Integer)
             While Not cts.IsCancellationRequested
-                Dim slot_called = True
                 Dim itm As BackendServiceClient.RequestResponseObjects.Queue = Nothing
                 If _queue.GetItem(itm) Then
 
@@ -142,8 +139,8 @@ Public Class ServerQueueWorker
                                     Catch ex As Exception
                                         Try
                                             ddx.RollbackTransaction()
-                                        Catch exexex As Exception
-                                            LogExceptionSilent(exexex, "bequeue-" & itm.queue_name, itm.database.DatabaseName)
+                                        Catch rollbackEx As Exception
+                                            LogExceptionSilent(rollbackEx, "bequeue-" & itm.queue_name, itm.database.DatabaseName)
                                         End Try
                                         itm_processed = False
                                         LogExceptionSilent(ex, "bequeue-" & itm.queue_name, itm.database.DatabaseName)
@@ -162,15 +159,15 @@ Public Class ServerQueueWorker
                         _queue.ItemSuccessfullyProcessed(itm)
                     Else
 
-                        If slog.ContainsKey(itm) = False Then
-                            slog(itm) = 0
+                        If tries.ContainsKey(itm) = False Then
+                            tries(itm) = 0
                         End If
                         _queue.ItemProcessed(itm)
-                        If (slog(itm) <= 3) Then
+                        If (tries(itm) <= 3) Then
                             _queue.AddItem(itm)
-                            slog(itm) += 1
+                            tries(itm) += 1
                         Else
-                            slog.Remove(itm)
+                            tries.Remove(itm)
                         End If
                         Threading.Thread.Sleep(500)
 

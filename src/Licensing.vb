@@ -15,16 +15,16 @@ Public Class Licensing
 
         req.requestcode = License.RequestCode
 
-        Dim recMsgPack = ""
-        Dim toMsgPack As String = ""
+        Dim responseJson = ""
+        Dim requestJson As String = ""
         Dim serializer As New ServiceStack.Text.JsonSerializer(Of BuyNow_Request)
         Dim deserializer As New ServiceStack.Text.JsonSerializer(Of AnaServerResponse)
 
-        toMsgPack = serializer.SerializeToString(req)
+        requestJson = serializer.SerializeToString(req)
         Try
-            recMsgPack = AppCore.Utils.WebPost(String.Format("{0}/license/buynow", serverurl), toMsgPack)
-            Dim fromMsgPack As AnaServerResponse = deserializer.DeserializeFromString(recMsgPack)
-            Return New GenericResponse(fromMsgPack.response, fromMsgPack.result)
+            responseJson = AppCore.Utils.WebPost(String.Format("{0}/license/buynow", serverurl), requestJson)
+            Dim serverResponse As AnaServerResponse = deserializer.DeserializeFromString(responseJson)
+            Return New GenericResponse(serverResponse.response, serverResponse.result)
         Catch ex As System.Net.WebException
             Return New GenericResponse(False, ex.Message)
         Catch ex As Exception
@@ -40,13 +40,13 @@ Public Class Licensing
 
         req.serverid = License.RequestCode
 
-        Dim recMsgPack As String = ""
-        Dim toMsgPack As String = ""
+        Dim responseJson As String = ""
+        Dim requestJson As String = ""
         Dim serializer As New ServiceStack.Text.JsonSerializer(Of LicenseRetailRegisterService_Request)
 
-        toMsgPack = serializer.SerializeToString(req)
+        requestJson = serializer.SerializeToString(req)
         Try
-            recMsgPack = AppCore.Utils.WebPost(String.Format("{0}/license/activate_retail", serverurl), toMsgPack)
+            responseJson = AppCore.Utils.WebPost(String.Format("{0}/license/activate_retail", serverurl), requestJson)
 
             ' This is a work around because we are only installing retail version of CTS
 
@@ -88,15 +88,15 @@ Public Class Licensing
         Dim d As New Dictionary(Of String, Object)
         d("provided_request_code") = License.ProvidedRequestCode
 
-        Dim recMsgPack As String = ""
-        Dim toMsgPack As String = ""
+        Dim responseJson As String = ""
+        Dim requestJson As String = ""
         Dim serializer As New ServiceStack.Text.JsonSerializer(Of Dictionary(Of String, Object))
 
-        toMsgPack = serializer.SerializeToString(d)
-        Dim fromMsgPackt As Dictionary(Of String, Object)
+        requestJson = serializer.SerializeToString(d)
+        Dim serverResponse As Dictionary(Of String, Object)
         Try
-            recMsgPack = AppCore.Utils.WebPost(String.Format("{0}/license", serverurl), toMsgPack)
-            fromMsgPackt = serializer.DeserializeFromString(recMsgPack)
+            responseJson = AppCore.Utils.WebPost(String.Format("{0}/license", serverurl), requestJson)
+            serverResponse = serializer.DeserializeFromString(responseJson)
         Catch ex As System.Net.WebException
             Return New GenericResponse(False, ex.Message)
         Catch ex As Exception
@@ -104,11 +104,11 @@ Public Class Licensing
         End Try
 
 
-        If fromMsgPackt("response") = True Then
+        If serverResponse("response") = True Then
             Try
-                License.number_companies = CInt(fromMsgPackt("number_companies"))
-                License.number_computers = CInt(fromMsgPackt("number_computers"))
-                License.program_variant = CInt(fromMsgPackt("program_variant"))
+                License.number_companies = CInt(serverResponse("number_companies"))
+                License.number_computers = CInt(serverResponse("number_computers"))
+                License.program_variant = CInt(serverResponse("program_variant"))
 
                 Dim expires As DateTime
                 If (DateTime.Today.Day > 20) Then
@@ -127,20 +127,20 @@ Public Class Licensing
                 d("program_variant") = Int(newLicense.program_variant)
                 d("program_variant_string") = newLicense.ProgramVariantString
                 d("build_string") = VersionInfo.BuildDate
-                toMsgPack = serializer.SerializeToString(d)
-                recMsgPack = AppCore.Utils.WebPost(String.Format("{0}/license", serverurl), toMsgPack)
-                fromMsgPackt = serializer.DeserializeFromString(recMsgPack)
+                requestJson = serializer.SerializeToString(d)
+                responseJson = AppCore.Utils.WebPost(String.Format("{0}/license", serverurl), requestJson)
+                serverResponse = serializer.DeserializeFromString(responseJson)
 
                 BackendSettings.UpgradeFromRetail()
 
                 ServerOB.SaveNewLicense(newLicense.license_code)
 
-                Return New GenericResponse(CBool(fromMsgPackt("response")), fromMsgPackt("result").ToString)
+                Return New GenericResponse(CBool(serverResponse("response")), serverResponse("result").ToString)
             Catch ex As Exception
                 Return New GenericResponse(ex)
             End Try
         End If
 
-        Return New GenericResponse(False, fromMsgPackt("result").ToString)
+        Return New GenericResponse(False, serverResponse("result").ToString)
     End Function
 End Class

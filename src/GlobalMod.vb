@@ -16,7 +16,6 @@ Public Module GlobalMod
     Public Sub LogExceptionSilent(ex As Exception, Optional channel As String = "", Optional dbname As String = "")
         Try
             Dim logger As ILog = LogManager.GetLogger("root")
-            Dim builddate As String = VersionInfo.BuildDate.ToString("dd MMM yyyy HH:mm")
 
             logger.Error(ex.Message, ex)
         Catch exv As Exception

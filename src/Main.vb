@@ -54,8 +54,6 @@ Module Main
 
         Dim exlog As New LogExceptionLog4Net
         BasicConfigurator.Configure(ca, frn, ex, exlog)
-
-        Dim log = LogManager.GetLogger("root")
     End Sub
 
     Sub Main()

@@ -11,8 +11,7 @@ Public Class ProgramUpdate
 
     Public Overrides Function OnGet(request As ProgramUpdateRequest) As Object
         Dim serverfile As String = My.Computer.FileSystem.CombinePath(BackendSettings.ServerFilePath, "siFrontend_Update.exe")
-        Dim exists As Boolean = False
-        exists = My.Computer.FileSystem.FileExists(serverfile)
+        Dim exists As Boolean = My.Computer.FileSystem.FileExists(serverfile)
         If request.fn Is Nothing Then
             Dim p = New ProgramUpdateInfo()
             p.backend.Add(String.Format("{0}/update/siBackend_Update.exe", ServerOb.BackendSettings.ServerInfo.server_url_restws))

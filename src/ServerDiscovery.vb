@@ -23,7 +23,6 @@ Public Class ServerDiscovery
         tPubSub.Start()
     End Sub
     Public Sub [Stop]()
-        Dim Log As ILog = LogManager.GetLogger(GetType(ServerDiscovery))
         Console.WriteLine("Stop Server Discovery")
         _running = False
         If tPubSub IsNot Nothing Then

@@ -12,8 +12,7 @@ Public Class ServerInfoService
     Property ServerOb As BackendWorkClass
 
     Public Overrides Function OnGet(request As ServerInfo) As Object
-        Dim h As ServerInfo = ServerOb.BackendSettings.ServerInfo
-        Return h
+        Return ServerOb.BackendSettings.ServerInfo
     End Function
 
     Protected Overrides Function Run(request As ServerInfo) As Object

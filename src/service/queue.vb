@@ -16,9 +16,7 @@ Public Class queue
     Public Overrides Function OnPost(request As BackendServiceClient.RequestResponseObjects.Queue) As Object
 
         ServerOb.AddToQueue(request)
-        Dim h As New GenericResponse("OK")
-
-        Return h
+        Return New GenericResponse("OK")
 
 
     End Function

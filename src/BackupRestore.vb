@@ -4,7 +4,6 @@ Imports FirebirdSql.Data.Services
 Imports System.IO
 Imports System.Threading
 Imports BackendServiceClient
-Imports namespaceed = BackendService
 Imports FirebirdSql.Data.FirebirdClient
 Imports SevenZip
 
@@ -99,7 +98,7 @@ Public Class BackupRestore
         Dim sevenzipPath As String = System.IO.Path.Combine(My.Application.Info.DirectoryPath, "7za.dll")
         ' The archive is named after the backup file with ".7z" appended.
         Dim outfn As String = bkpfn & ".7z"
-        Dim rarfn As String = outfn.Replace("/", "\")
+        Dim archivefn As String = outfn.Replace("/", "\")
         bkpfn = bkpfn.Replace("/", "\")
 
         SevenZipBase.SetLibraryPath(sevenzipPath)
@@ -120,9 +119,9 @@ Public Class BackupRestore
         Dim filenames As New List(Of String)
         filenames.Add(bkpfn)
 
-        zipper.CompressFiles(rarfn, filenames.ToArray)
+        zipper.CompressFiles(archivefn, filenames.ToArray)
 
-        Return rarfn
+        Return archivefn
 
     End Function
 
@@ -133,11 +132,11 @@ Public Class BackupRestore
 
     Private Sub CompressEventHandler(sender As Object, e As ProgressEventArgs)
         ' Placeholder {1} is the database name and {0} is the percentage.
-        RaiseEvent BackupProgressEvent(String.Format("{1}: Compressing...{0}%", (CType(e, PercentDoneEventArgs)).PercentDone, Me._currentDatabaseInBackup), (CType(e, PercentDoneEventArgs)).PercentDone)
+        RaiseEvent BackupProgressEvent(String.Format("{1}: Compressing...{0}%", e.PercentDone, Me._currentDatabaseInBackup), e.PercentDone)
     End Sub
 
     Private Sub FileCompressStartEventHandler(sender As Object, e As FileNameEventArgs)
-        RaiseEvent BackupProgressEvent(String.Format("{1}: Compressing...{0}%", (CType(e, PercentDoneEventArgs)).PercentDone, Me._currentDatabaseInBackup), (CType(e, PercentDoneEventArgs)).PercentDone)
+        RaiseEvent BackupProgressEvent(String.Format("{1}: Compressing...{0}%", e.PercentDone, Me._currentDatabaseInBackup), e.PercentDone)
     End Sub
 
     ''' <summary>

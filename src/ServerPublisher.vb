@@ -38,13 +38,13 @@ Public Class ServerPublisher
             Using ctx = New Context(),
                   publisher = ctx.Socket(SocketType.PUB)
                 publisher.Bind(String.Format("tcp://*:{0}", _port))
-                Dim serverinfo_json As String
+                Dim taskprogress_json As String
                 Dim st As ServerTaskProgress = Nothing
                 While (_running)
                     If _q.TryDequeue(st) Then
                         publisher.SendMore("servertaskprogress", Text.Encoding.Unicode)
-                        serverinfo_json = TypeSerializer.SerializeToString(Of ServerTaskProgress)(st)
-                        publisher.Send(serverinfo_json, Text.Encoding.Unicode)
+                        taskprogress_json = TypeSerializer.SerializeToString(Of ServerTaskProgress)(st)
+                        publisher.Send(taskprogress_json, Text.Encoding.Unicode)
                     Else
                         Threading.Thread.Sleep(5)
                     End If
